@@ -160,6 +160,16 @@ Friend NotInheritable Class SettingsForm
         AddHandler Me.KeyDown, AddressOf OnFormKeyDown
     End Sub
 
+    ''' <summary>
+    ''' The owner is the hidden form far off screen. Windows keeps a CenterParent dialog inside the
+    ''' owner's screen; Mono does not, so the same limit is applied here once the dialog shows.
+    ''' </summary>
+    Protected Overrides Sub OnShown(e As EventArgs)
+        MyBase.OnShown(e)
+        Dim wa As Rectangle = Screen.PrimaryScreen.WorkingArea
+        Me.Location = New Point(Math.Max(wa.Left, Math.Min(Me.Left, wa.Right - Me.Width)), Math.Max(wa.Top, Math.Min(Me.Top, wa.Bottom - Me.Height)))
+    End Sub
+
     Private Sub OnPinEnabledChanged(sender As Object, e As EventArgs)
         ApplyOptionEnableState()
     End Sub
