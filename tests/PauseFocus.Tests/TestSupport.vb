@@ -162,12 +162,13 @@ Friend Module TestSupport
     End Function
 
     ''' <summary>
-    ''' Answers the next message box with this title with Enter, as a person does. It runs
-    ''' outside, since the box's own loop holds this thread; it prints "answered" once done.
+    ''' Answers the next message box with this title by clicking its OK button, as a person does.
+    ''' It runs outside, since the box's own loop holds this thread; it prints "answered" once done.
     ''' </summary>
     Friend Function AnswerBox(title As String) As Process
-        Dim script As String = "for i in $(seq 40); do if xdotool search --name '^" & title & "$' windowfocus key Return >/dev/null 2>&1; " &
-            "then seen=1; elif test $seen; then echo answered; exit; fi; sleep 0.3; done"
+        Dim script As String = "for i in $(seq 40); do if g=$(xdotool search --onlyvisible --name '^" & title & "$' getwindowgeometry --shell 2>/dev/null); " &
+            "then eval $g; seen=1; xdotool mousemove $((X+WIDTH/2)) $((Y+HEIGHT-22)) click 1; " &
+            "elif test $seen; then echo answered; exit; fi; sleep 0.3; done"
         Return Process.Start(New ProcessStartInfo("sh", "-c """ & script & """") With {.UseShellExecute = False, .RedirectStandardOutput = True})
     End Function
 
