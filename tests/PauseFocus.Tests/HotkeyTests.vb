@@ -6,124 +6,96 @@ Public Class HotkeyTests
 
     <Fact>
     Public Sub PauseRegistersTheForegroundThenSwitchesToItAndBack()
-        RunUi(Sub()
-                  WriteSettings("NotifyMode=popup")
-                  Dim app As New TrayAppContext()
-                  Try
-                      Dim a As IntPtr = ShowWindow("Editor A", 0)
-                      Dim b As IntPtr = ShowWindow("Browser B", 300)
+        RunApp(Sub(app)
+                   Dim a As IntPtr = ShowWindow("Editor A", 0)
+                   Dim b As IntPtr = ShowWindow("Browser B", 300)
 
-                      FocusOn("Editor A")
-                      Press("Pause")
-                      Assert.Equal("Editor A", TargetTitle(app))
-                      Assert.True(NativeMethods.IsTopMostWindow(a))
-                      Assert.Contains("登録しました: Editor A", Popup(app))
+                   FocusOn("Editor A")
+                   Press("Pause")
+                   Assert.Equal("Editor A", TargetTitle(app))
+                   Assert.True(NativeMethods.IsTopMostWindow(a))
+                   Assert.Contains("登録しました: Editor A", Popup(app))
 
-                      FocusOn("Browser B")
-                      Press("Pause")
-                      Assert.Equal(a, NativeMethods.GetForegroundWindow())
-                      Press("Pause")
-                      Assert.Equal(b, NativeMethods.GetForegroundWindow())
-                  Finally
-                      ExitApp(app)
-                  End Try
-              End Sub)
+                   FocusOn("Browser B")
+                   Press("Pause")
+                   Assert.Equal(a, NativeMethods.GetForegroundWindow())
+                   Press("Pause")
+                   Assert.Equal(b, NativeMethods.GetForegroundWindow())
+               End Sub, "NotifyMode=popup")
     End Sub
 
     <Fact>
     Public Sub ShiftPauseRetargetsAndUnpinsThePreviousTarget()
-        RunUi(Sub()
-                  Dim app As New TrayAppContext()
-                  Try
-                      Dim a As IntPtr = ShowWindow("Editor A", 0)
-                      Dim b As IntPtr = ShowWindow("Browser B", 300)
-                      FocusOn("Editor A")
-                      Press("shift+Pause")
-                      FocusOn("Browser B")
-                      Press("shift+Pause")
+        RunApp(Sub(app)
+                   Dim a As IntPtr = ShowWindow("Editor A", 0)
+                   Dim b As IntPtr = ShowWindow("Browser B", 300)
+                   FocusOn("Editor A")
+                   Press("shift+Pause")
+                   FocusOn("Browser B")
+                   Press("shift+Pause")
 
-                      Assert.Equal("Browser B", TargetTitle(app))
-                      Assert.True(NativeMethods.IsTopMostWindow(b))
-                      Assert.False(NativeMethods.IsTopMostWindow(a))
-                  Finally
-                      ExitApp(app)
-                  End Try
-              End Sub)
+                   Assert.Equal("Browser B", TargetTitle(app))
+                   Assert.True(NativeMethods.IsTopMostWindow(b))
+                   Assert.False(NativeMethods.IsTopMostWindow(a))
+               End Sub)
     End Sub
 
     <Fact>
     Public Sub CtrlPauseUnpinsTheForegroundEvenWhenAnotherProgramPinnedIt()
-        RunUi(Sub()
-                  Dim app As New TrayAppContext()
-                  Try
-                      Dim a As IntPtr = ShowWindow("Editor A", 0)
-                      Dim b As IntPtr = ShowWindow("Browser B", 300)
-                      FocusOn("Editor A")
-                      Press("Pause")
-                      Press("ctrl+Pause")
-                      Assert.False(NativeMethods.IsTopMostWindow(a))
+        RunApp(Sub(app)
+                   Dim a As IntPtr = ShowWindow("Editor A", 0)
+                   Dim b As IntPtr = ShowWindow("Browser B", 300)
+                   FocusOn("Editor A")
+                   Press("Pause")
+                   Press("ctrl+Pause")
+                   Assert.False(NativeMethods.IsTopMostWindow(a))
 
-                      NativeMethods.SetWindowPos(b, NativeMethods.HWND_TOPMOST, 0, 0, 0, 0, NativeMethods.SWP_NOMOVE Or NativeMethods.SWP_NOSIZE)
-                      FocusOn("Browser B")
-                      Press("ctrl+Pause")
-                      Assert.False(NativeMethods.IsTopMostWindow(b))
-                  Finally
-                      ExitApp(app)
-                  End Try
-              End Sub)
+                   NativeMethods.SetWindowPos(b, NativeMethods.HWND_TOPMOST, 0, 0, 0, 0, NativeMethods.SWP_NOMOVE Or NativeMethods.SWP_NOSIZE)
+                   FocusOn("Browser B")
+                   Press("ctrl+Pause")
+                   Assert.False(NativeMethods.IsTopMostWindow(b))
+               End Sub)
     End Sub
 
     <Fact>
     Public Sub ToggleHotkeysFlipTheOptionsSaveThemAndRepin()
-        RunUi(Sub()
-                  ' Ctrl+Shift+P and Ctrl+Shift+U.
-                  WriteSettings("HotkeyTogglePinEnabled=6,80", "HotkeyToggleAutoUnpin=6,85", "NotifyMode=popup")
-                  Dim app As New TrayAppContext()
-                  Try
-                      Dim a As IntPtr = ShowWindow("Editor A", 0)
-                      FocusOn("Editor A")
-                      Press("Pause")
+        ' Ctrl+Shift+P and Ctrl+Shift+U.
+        RunApp(Sub(app)
+                   Dim a As IntPtr = ShowWindow("Editor A", 0)
+                   FocusOn("Editor A")
+                   Press("Pause")
 
-                      Press("ctrl+shift+p")
-                      Assert.False(NativeMethods.IsTopMostWindow(a))
-                      Assert.Equal("0", SavedValue("PinEnabled"))
-                      Assert.Contains("常に最前面(ピン) を OFF", Popup(app))
+                   Press("ctrl+shift+p")
+                   Assert.False(NativeMethods.IsTopMostWindow(a))
+                   Assert.Equal("0", SavedValue("PinEnabled"))
+                   Assert.Contains("常に最前面(ピン) を OFF", Popup(app))
 
-                      Press("ctrl+shift+p")
-                      Assert.True(NativeMethods.IsTopMostWindow(a))
-                      Assert.Equal("1", SavedValue("PinEnabled"))
+                   Press("ctrl+shift+p")
+                   Assert.True(NativeMethods.IsTopMostWindow(a))
+                   Assert.Equal("1", SavedValue("PinEnabled"))
 
-                      Press("ctrl+shift+u")
-                      Assert.Equal("0", SavedValue("AutoUnpinPreviousOnRetarget"))
-                  Finally
-                      ExitApp(app)
-                  End Try
-              End Sub)
+                   Press("ctrl+shift+u")
+                   Assert.Equal("0", SavedValue("AutoUnpinPreviousOnRetarget"))
+               End Sub, "HotkeyTogglePinEnabled=6,80", "HotkeyToggleAutoUnpin=6,85", "NotifyMode=popup")
     End Sub
 
     <Fact>
     Public Sub ClearAllHotkeyUnpinsEveryWindowAndForgetsTheTarget()
-        RunUi(Sub()
-                  ' Ctrl+Shift+C; auto-unpin off, so both windows stay pinned until then.
-                  WriteSettings("HotkeyClearAll=6,67", "AutoUnpinPreviousOnRetarget=0")
-                  Dim app As New TrayAppContext()
-                  Try
-                      Dim a As IntPtr = ShowWindow("Editor A", 0)
-                      Dim b As IntPtr = ShowWindow("Browser B", 300)
-                      FocusOn("Editor A")
-                      Press("Pause")
-                      FocusOn("Browser B")
-                      Press("shift+Pause")
-                      Assert.True(NativeMethods.IsTopMostWindow(a) AndAlso NativeMethods.IsTopMostWindow(b))
+        ' Ctrl+Shift+C; auto-unpin off, so both windows stay pinned until then.
+        RunApp(Sub(app)
+                   Dim a As IntPtr = ShowWindow("Editor A", 0)
+                   Dim b As IntPtr = ShowWindow("Browser B", 300)
+                   FocusOn("Editor A")
+                   Press("Pause")
+                   FocusOn("Browser B")
+                   Press("shift+Pause")
+                   Assert.True(NativeMethods.IsTopMostWindow(a) AndAlso NativeMethods.IsTopMostWindow(b))
 
-                      Press("ctrl+shift+c")
-                      Assert.False(NativeMethods.IsTopMostWindow(a))
-                      Assert.False(NativeMethods.IsTopMostWindow(b))
-                      Assert.Equal(IntPtr.Zero, Field(Of IntPtr)(app, "targetHwnd"))
-                  Finally
-                      ExitApp(app)
-                  End Try
-              End Sub)
+                   Press("ctrl+shift+c")
+                   Assert.False(NativeMethods.IsTopMostWindow(a))
+                   Assert.False(NativeMethods.IsTopMostWindow(b))
+                   Assert.Equal(IntPtr.Zero, Field(Of IntPtr)(app, "targetHwnd"))
+               End Sub, "HotkeyClearAll=6,67", "AutoUnpinPreviousOnRetarget=0")
     End Sub
 
     <Fact>

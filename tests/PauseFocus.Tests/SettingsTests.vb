@@ -8,24 +8,17 @@ Public Class SettingsTests
 
     <Fact>
     Public Sub SettingsFileFollowsItsRulesAndTheMenuListsTheHotkeys()
-        RunUi(Sub()
-                  WriteSettings("# hand-edited", "PinEnabled=0", "HotkeyShift=", "NotifyMode=loud",
-                                " HotkeyCtrl = 3,80", "HotkeyPause=x,1", "PinEnabled=yes")
-                  Dim app As New TrayAppContext()
-                  Try
-                      OpenMenu(app)
-                      Assert.Equal("ホットキー: 登録 Pause / 解除 Ctrl+Alt+P", Field(Of ToolStripMenuItem)(app, "miHotkeyInfo").Text)
+        RunApp(Sub(app)
+                   OpenMenu(app)
+                   Assert.Equal("ホットキー: 登録 Pause / 解除 Ctrl+Alt+P", Field(Of ToolStripMenuItem)(app, "miHotkeyInfo").Text)
 
-                      ' The auto-unpin menu item flips the option and saves.
-                      MenuItem(app, "再設定時に前の最前面設定を自動解除: ON").PerformClick()
-                      Assert.Equal({"PinEnabled=1", "AutoUnpinPreviousOnRetarget=0", "NotifyMode=auto",
-                                    "HotkeyPause=0,19", "HotkeyShift=0,0", "HotkeyCtrl=3,80",
-                                    "HotkeyTogglePinEnabled=0,0", "HotkeyToggleAutoUnpin=0,0", "HotkeyClearAll=0,0"},
-                                   File.ReadAllLines(SettingsFile()))
-                  Finally
-                      ExitApp(app)
-                  End Try
-              End Sub)
+                   ' The auto-unpin menu item flips the option and saves.
+                   MenuItem(app, "再設定時に前の最前面設定を自動解除: ON").PerformClick()
+                   Assert.Equal({"PinEnabled=1", "AutoUnpinPreviousOnRetarget=0", "NotifyMode=auto",
+                                 "HotkeyPause=0,19", "HotkeyShift=0,0", "HotkeyCtrl=3,80",
+                                 "HotkeyTogglePinEnabled=0,0", "HotkeyToggleAutoUnpin=0,0", "HotkeyClearAll=0,0"},
+                                File.ReadAllLines(SettingsFile()))
+               End Sub, "# hand-edited", "PinEnabled=0", "HotkeyShift=", "NotifyMode=loud", " HotkeyCtrl = 3,80", "HotkeyPause=x,1", "PinEnabled=yes")
     End Sub
 
     <Fact>

@@ -39,6 +39,21 @@ Friend Module TestSupport
         If failure IsNot Nothing Then Throw New Exception(failure.Message, failure)
     End Sub
 
+    ''' <summary>
+    ''' Starts the program with these settings.txt lines, runs body, then ends it through "終了".
+    ''' </summary>
+    Friend Sub RunApp(body As Action(Of TrayAppContext), ParamArray settings() As String)
+        RunUi(Sub()
+                  If settings.Length > 0 Then WriteSettings(settings)
+                  Dim app As New TrayAppContext()
+                  Try
+                      body(app)
+                  Finally
+                      ExitApp(app)
+                  End Try
+              End Sub)
+    End Sub
+
     Friend Function SettingsFile() As String
         Return Path.Combine(Environment.GetEnvironmentVariable("XDG_DATA_HOME"), "PauseFocus", "settings.txt")
     End Function
@@ -112,8 +127,13 @@ Friend Module TestSupport
         Pump()
     End Sub
 
+    ''' <summary>
+    ''' Mono keeps its own state of the modifier keys from the key events it handles, and a
+    ''' release that reached an earlier test's windows never reaches it; pressing each modifier
+    ''' once on the new focus sets that state right before keys are typed into a dialog.
+    ''' </summary>
     Friend Sub FocusOn(f As Form)
-        Xdo("windowfocus " & f.Handle.ToInt64())
+        Xdo("windowfocus " & f.Handle.ToInt64() & " key shift ctrl alt")
         Pump()
     End Sub
 

@@ -18,132 +18,107 @@ Public Class TrayMenuTests
 
     <Fact>
     Public Sub SettingsFromTheTrayCancelKeepsAllAndOkRegistersSavesAndNotifies()
-        RunUi(Sub()
-                  WriteSettings("NotifyMode=popup")
-                  Dim app As New TrayAppContext()
-                  Try
-                      EditHotkey("tbClearAll", "ctrl+shift+c", "btnCancel")
-                      TrayEvent(app, "OnMouseClick", New MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0))
-                      Assert.Equal({"NotifyMode=popup"}, File.ReadAllLines(SettingsFile()))
+        RunApp(Sub(app)
+                   EditHotkey("tbClearAll", "ctrl+shift+c", "btnCancel")
+                   TrayEvent(app, "OnMouseClick", New MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0))
+                   Assert.Equal({"NotifyMode=popup"}, File.ReadAllLines(SettingsFile()))
 
-                      EditHotkey("tbClearAll", "ctrl+shift+c", "btnOk")
-                      MenuItem(app, "設定...").PerformClick()
-                      Assert.Equal("6,67", SavedValue("HotkeyClearAll"))
-                      Assert.Contains("設定を更新しました。", Popup(app))
+                   EditHotkey("tbClearAll", "ctrl+shift+c", "btnOk")
+                   MenuItem(app, "設定...").PerformClick()
+                   Assert.Equal("6,67", SavedValue("HotkeyClearAll"))
+                   Assert.Contains("設定を更新しました。", Popup(app))
 
-                      Dim a As IntPtr = ShowWindow("Editor A", 0)
-                      FocusOn("Editor A")
-                      Press("Pause")
-                      Press("ctrl+shift+c")
-                      Assert.False(NativeMethods.IsTopMostWindow(a))
-                  Finally
-                      ExitApp(app)
-                  End Try
-              End Sub)
+                   Dim a As IntPtr = ShowWindow("Editor A", 0)
+                   FocusOn("Editor A")
+                   Press("Pause")
+                   Press("ctrl+shift+c")
+                   Assert.False(NativeMethods.IsTopMostWindow(a))
+               End Sub, "NotifyMode=popup")
     End Sub
 
     <Fact>
     Public Sub SettingsOkWithAHotkeyHeldElsewhereRollsBack()
-        RunUi(Sub()
-                  WriteSettings("NotifyMode=off")
-                  Dim app As New TrayAppContext()
-                  ' Another program takes Ctrl+Shift+C while the dialog is open.
-                  Dim other As New HotkeyWindow()
-                  Dim ignore As String = ""
-                  Try
-                      EditHotkey("tbShift", "ctrl+shift+c", "btnOk",
-                                 Sub() other.RegisterAll(New HotKeySpec(6, Keys.C), Nothing, Nothing, Nothing, Nothing, Nothing, ignore))
-                      Dim helper As Process = AnswerBox("PauseFocus")
-                      MenuItem(app, "設定...").PerformClick()
-                      Assert.True(Answered(helper))
-                      Assert.Equal({"NotifyMode=off"}, File.ReadAllLines(SettingsFile()))
+        RunApp(Sub(app)
+                   ' Another program takes Ctrl+Shift+C while the dialog is open.
+                   Dim other As New HotkeyWindow()
+                   Dim ignore As String = ""
+                   Try
+                       EditHotkey("tbShift", "ctrl+shift+c", "btnOk",
+                                  Sub() other.RegisterAll(New HotKeySpec(6, Keys.C), Nothing, Nothing, Nothing, Nothing, Nothing, ignore))
+                       Dim helper As Process = AnswerBox("PauseFocus")
+                       MenuItem(app, "設定...").PerformClick()
+                       Assert.True(Answered(helper))
+                       Assert.Equal({"NotifyMode=off"}, File.ReadAllLines(SettingsFile()))
 
-                      ' The old Shift+Pause is registered again.
-                      ShowWindow("Editor A", 0)
-                      FocusOn("Editor A")
-                      Press("shift+Pause")
-                      Assert.Equal("Editor A", TargetTitle(app))
-                  Finally
-                      ExitApp(app)
-                      other.UnregisterAll()
-                  End Try
-              End Sub)
+                       ' The old Shift+Pause is registered again.
+                       ShowWindow("Editor A", 0)
+                       FocusOn("Editor A")
+                       Press("shift+Pause")
+                       Assert.Equal("Editor A", TargetTitle(app))
+                   Finally
+                       other.UnregisterAll()
+                   End Try
+               End Sub, "NotifyMode=off")
     End Sub
 
     <Fact>
     Public Sub MenuListsBringOneForwardAndUnpinOne()
-        RunUi(Sub()
-                  WriteSettings("NotifyMode=popup", "AutoUnpinPreviousOnRetarget=0")
-                  Dim app As New TrayAppContext()
-                  Try
-                      Dim a As IntPtr = ShowWindow("Editor A", 0)
-                      Dim b As IntPtr = ShowWindow("Browser B", 300)
-                      FocusOn("Editor A")
-                      Press("Pause")
-                      FocusOn("Browser B")
-                      Press("shift+Pause")
+        RunApp(Sub(app)
+                   Dim a As IntPtr = ShowWindow("Editor A", 0)
+                   Dim b As IntPtr = ShowWindow("Browser B", 300)
+                   FocusOn("Editor A")
+                   Press("Pause")
+                   FocusOn("Browser B")
+                   Press("shift+Pause")
 
-                      OpenMenu(app)
-                      Dim forward As ToolStripMenuItem = MenuItem(app, "ウィンドウ呼び出し（個別選択）")
-                      Assert.Equal({"Browser B（登録中） [0x" & b.ToString("X") & "]", "Editor A [0x" & a.ToString("X") & "]"},
-                                   forward.DropDownItems.Cast(Of ToolStripItem)().Select(Function(i) i.Text))
-                      forward.DropDownItems(1).PerformClick()
-                      Pump()
-                      Assert.Equal(a, NativeMethods.GetForegroundWindow())
-                      Assert.Contains("前面化しました: Editor A", Popup(app))
+                   OpenMenu(app)
+                   Dim forward As ToolStripMenuItem = MenuItem(app, "ウィンドウ呼び出し（個別選択）")
+                   Assert.Equal({"Browser B（登録中） [0x" & b.ToString("X") & "]", "Editor A [0x" & a.ToString("X") & "]"},
+                                forward.DropDownItems.Cast(Of ToolStripItem)().Select(Function(i) i.Text))
+                   forward.DropDownItems(1).PerformClick()
+                   Pump()
+                   Assert.Equal(a, NativeMethods.GetForegroundWindow())
+                   Assert.Contains("前面化しました: Editor A", Popup(app))
 
-                      OpenMenu(app)
-                      Dim unpin As ToolStripMenuItem = MenuItem(app, "最前面解除（個別選択）")
-                      unpin.DropDownItems.Cast(Of ToolStripItem)().First(Function(i) i.Text.StartsWith("Editor A ")).PerformClick()
-                      Assert.False(NativeMethods.IsTopMostWindow(a))
-                      Assert.True(NativeMethods.IsTopMostWindow(b))
-                      Assert.Contains("最前面を解除しました: Editor A", Popup(app))
-                  Finally
-                      ExitApp(app)
-                  End Try
-              End Sub)
+                   OpenMenu(app)
+                   Dim unpin As ToolStripMenuItem = MenuItem(app, "最前面解除（個別選択）")
+                   unpin.DropDownItems.Cast(Of ToolStripItem)().First(Function(i) i.Text.StartsWith("Editor A ")).PerformClick()
+                   Assert.False(NativeMethods.IsTopMostWindow(a))
+                   Assert.True(NativeMethods.IsTopMostWindow(b))
+                   Assert.Contains("最前面を解除しました: Editor A", Popup(app))
+               End Sub, "NotifyMode=popup", "AutoUnpinPreviousOnRetarget=0")
     End Sub
 
     <Fact>
     Public Sub NotifyModeIsSavedOffSilencesAndDoubleClickNamesTheTarget()
-        RunUi(Sub()
-                  Dim app As New TrayAppContext()
-                  Try
-                      MenuItem(app, "OFF（通知しない）").PerformClick()
-                      Assert.Equal("off", SavedValue("NotifyMode"))
-                      ShowWindow("Editor A", 0)
-                      FocusOn("Editor A")
-                      Press("Pause")
-                      Assert.Equal("Editor A", TargetTitle(app))
-                      Assert.DoesNotContain("登録しました", Popup(app))
+        RunApp(Sub(app)
+                   MenuItem(app, "OFF（通知しない）").PerformClick()
+                   Assert.Equal("off", SavedValue("NotifyMode"))
+                   ShowWindow("Editor A", 0)
+                   FocusOn("Editor A")
+                   Press("Pause")
+                   Assert.Equal("Editor A", TargetTitle(app))
+                   Assert.DoesNotContain("登録しました", Popup(app))
 
-                      MenuItem(app, "ポップアップ").PerformClick()
-                      Assert.Equal("popup", SavedValue("NotifyMode"))
-                      TrayEvent(app, "OnDoubleClick", EventArgs.Empty)
-                      Assert.Contains("Editor A", Popup(app))
-                  Finally
-                      ExitApp(app)
-                  End Try
-              End Sub)
+                   MenuItem(app, "ポップアップ").PerformClick()
+                   Assert.Equal("popup", SavedValue("NotifyMode"))
+                   TrayEvent(app, "OnDoubleClick", EventArgs.Empty)
+                   Assert.Contains("Editor A", Popup(app))
+               End Sub)
     End Sub
 
     <Fact>
     Public Sub StartupMenuWritesAndRemovesTheRunValue()
-        RunUi(Sub()
-                  Dim app As New TrayAppContext()
-                  Try
-                      OpenMenu(app)
-                      MenuItem(app, "スタートアップに登録する").PerformClick()
-                      Using run As RegistryKey = Registry.CurrentUser.OpenSubKey("Software\Microsoft\Windows\CurrentVersion\Run")
-                          Assert.Equal(Application.ExecutablePath, run.GetValue("PauseFocus"))
-                      End Using
-                      MenuItem(app, "スタートアップから解除する").PerformClick()
-                      Assert.False(StartupRunRegistry.IsRegistered())
-                      Assert.Equal("スタートアップに登録する", Field(Of ToolStripMenuItem)(app, "miStartup").Text)
-                  Finally
-                      ExitApp(app)
-                  End Try
-              End Sub)
+        RunApp(Sub(app)
+                   OpenMenu(app)
+                   MenuItem(app, "スタートアップに登録する").PerformClick()
+                   Using run As RegistryKey = Registry.CurrentUser.OpenSubKey("Software\Microsoft\Windows\CurrentVersion\Run")
+                       Assert.Equal(Application.ExecutablePath, run.GetValue("PauseFocus"))
+                   End Using
+                   MenuItem(app, "スタートアップから解除する").PerformClick()
+                   Assert.False(StartupRunRegistry.IsRegistered())
+                   Assert.Equal("スタートアップに登録する", Field(Of ToolStripMenuItem)(app, "miStartup").Text)
+               End Sub)
     End Sub
 
     <Fact>
