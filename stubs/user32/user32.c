@@ -10,7 +10,6 @@
  */
 #include <X11/Xlib.h>
 #include <X11/Xatom.h>
-#include <X11/Xutil.h>
 #include <X11/keysym.h>
 #include <poll.h>
 #include <pthread.h>
