@@ -81,23 +81,18 @@ static Display *display(void)
 
 static Atom atom(const char *name) { return XInternAtom(dpy, name, False); }
 
-static int exists(Window w)
-{
-    XWindowAttributes a;
-    if (!w || !display())
-        return 0;
-    trap_on(dpy);
-    Status ok = XGetWindowAttributes(dpy, w, &a);
-    return !trap_off() && ok;
-}
-
+/* The window's map state, or -1 when there is no such window. */
 static int map_state(Window w)
 {
     XWindowAttributes a;
+    if (!w || !display())
+        return -1;
     trap_on(dpy);
     Status ok = XGetWindowAttributes(dpy, w, &a);
     return (trap_off() || !ok) ? -1 : a.map_state;
 }
+
+static int exists(Window w) { return map_state(w) != -1; }
 
 BOOL IsWindow(HWND h)
 {
@@ -254,7 +249,7 @@ BOOL BringWindowToTop(HWND h)
 BOOL IsIconic(HWND h)
 {
     pthread_mutex_lock(&lock);
-    BOOL r = exists((Window)h) && map_state((Window)h) == IsUnmapped;
+    BOOL r = map_state((Window)h) == IsUnmapped;
     pthread_mutex_unlock(&lock);
     return r;
 }
@@ -262,10 +257,10 @@ BOOL IsIconic(HWND h)
 /* Returns whether the window was visible before. */
 BOOL ShowWindow(HWND h, int cmd)
 {
-    BOOL was = 0;
     pthread_mutex_lock(&lock);
-    if (exists((Window)h)) {
-        was = map_state((Window)h) != IsUnmapped;
+    int state = map_state((Window)h);
+    BOOL was = state != -1 && state != IsUnmapped;
+    if (state != -1) {
         trap_on(dpy);
         if (cmd == SW_HIDE)
             XUnmapWindow(dpy, (Window)h);
