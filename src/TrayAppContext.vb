@@ -1182,6 +1182,11 @@ Friend NotInheritable Class TrayAppContext
             Location = New Point(-32000, -32000)
             Size = New Size(1, 1)
             Opacity = 0.0
+            ' Mono ticks the Windows Forms timers only once the context's MainForm has loaded, and it
+            ' loads a form from OnCreateControl. The handle is made first, while the form is hidden,
+            ' so it is never shown. Windows raises no Load there for a form never made visible.
+            CreateHandle()
+            OnCreateControl()
         End Sub
 
         Protected Overrides Sub SetVisibleCore(value As Boolean)
