@@ -136,7 +136,7 @@ Friend NotInheritable Class SettingsForm
         Dim optionsTop As Integer = rowStartTop + spacing * 6 + 6
         cbPinEnabled = New CheckBox() With {.Left = labelLeft, .Top = optionsTop, .Width = Me.ClientSize.Width - 24, .Text = "常に最前面(ピン) を有効にする", .Checked = pinEnabledValue}
         Me.Controls.Add(cbPinEnabled)
-        cbAutoUnpin = New CheckBox() With {.Left = labelLeft, .Top = optionsTop + 26, .Width = Me.ClientSize.Width - 400, .Text = "再設定時に前の最前面設定を自動解除する", .Checked = Me.AutoUnpinPreviousOnRetarget}
+        cbAutoUnpin = New CheckBox() With {.Left = labelLeft, .Top = optionsTop + 26, .Width = Me.ClientSize.Width - 24, .Text = "再設定時に前の最前面設定を自動解除する", .Checked = Me.AutoUnpinPreviousOnRetarget}
         Me.Controls.Add(cbAutoUnpin)
 
         ' The handler is attached after Checked is set in the initializer, so construction

@@ -227,6 +227,14 @@ Friend NotInheritable Class TrayAppContext
     End Sub
 
     Private Sub OpenSettings()
+        ' While the dialog is open, the tray stays clickable. Another click brings that dialog
+        ' forward: a second one would save its stale values over what the first one saved.
+        Dim openDialog As SettingsForm = Application.OpenForms.OfType(Of SettingsForm)().FirstOrDefault()
+        If openDialog IsNot Nothing Then
+            openDialog.Activate()
+            Return
+        End If
+
         ' 簡易チェックのため保存後に巻き戻す。
         Dim prevPinEnabled As Boolean = settings.PinEnabled
         Dim prevAutoUnpin As Boolean = settings.AutoUnpinPreviousOnRetarget
@@ -1251,6 +1259,11 @@ Friend NotInheritable Class TrayAppContext
             Me.Controls.Add(pic)
             Me.Controls.Add(lblTitle)
             Me.Controls.Add(lblBody)
+            ' The bold font and the icon bitmap are made for this popup alone, so they go with it.
+            AddHandler Me.FormClosed, Sub()
+                                          lblTitle.Font.Dispose()
+                                          pic.Image.Dispose()
+                                      End Sub
 
             closeTimer = New Timer()
             ' The display time is clamped to 300–5000 ms. For example, 1200 stays 1200, 10000
