@@ -355,7 +355,7 @@ Friend NotInheritable Class TrayAppContext
         For Each h As IntPtr In pinnedWindows
             If NativeMethods.IsWindow(h) Then
                 Dim title As String = NativeMethods.GetWindowTitle(h)
-                If [String].IsNullOrWhiteSpace(title) Then title = "(タイトルなし)"
+                If String.IsNullOrWhiteSpace(title) Then title = "(タイトルなし)"
 
                 Dim text As String = BuildPinnedMenuText(title, h, (h = targetHwnd))
                 entries.Add(New KeyValuePair(Of String, IntPtr)(text, h))
@@ -364,7 +364,7 @@ Friend NotInheritable Class TrayAppContext
 
         ' Entries are sorted by their displayed text, case-insensitively with ordinal comparison.
         entries.Sort(
-            Function(a, b) [String].Compare(a.Key, b.Key, StringComparison.OrdinalIgnoreCase)
+            Function(a, b) String.Compare(a.Key, b.Key, StringComparison.OrdinalIgnoreCase)
         )
 
         If entries.Count = 0 Then
@@ -388,7 +388,7 @@ Friend NotInheritable Class TrayAppContext
                                      ' The title is read after unpinning. The window itself still
                                      ' exists, so its title is still available.
                                      Dim title As String = NativeMethods.GetWindowTitle(hWnd)
-                                     If [String].IsNullOrWhiteSpace(title) Then title = "(タイトルなし)"
+                                     If String.IsNullOrWhiteSpace(title) Then title = "(タイトルなし)"
                                      NotifyUser(1000, "PauseFocus", "最前面を解除しました: " & title, ToolTipIcon.Info)
                                  End Sub
             miUnpinSelect.DropDownItems.Add(mi)
@@ -407,8 +407,8 @@ Friend NotInheritable Class TrayAppContext
         ' The target is listed even when it is not pinned, for example while pinning is off.
         If targetHwnd <> IntPtr.Zero AndAlso NativeMethods.IsWindow(targetHwnd) Then
             Dim t = targetTitle
-            If [String].IsNullOrWhiteSpace(t) Then t = NativeMethods.GetWindowTitle(targetHwnd)
-            If [String].IsNullOrWhiteSpace(t) Then t = "(タイトルなし)"
+            If String.IsNullOrWhiteSpace(t) Then t = NativeMethods.GetWindowTitle(targetHwnd)
+            If String.IsNullOrWhiteSpace(t) Then t = "(タイトルなし)"
             Dim txt = BuildPinnedMenuText(t, targetHwnd, True)
             entries.Add(New KeyValuePair(Of String, IntPtr)(txt, targetHwnd))
         End If
@@ -420,7 +420,7 @@ Friend NotInheritable Class TrayAppContext
             If h = IntPtr.Zero OrElse h = targetHwnd Then Continue For
             If NativeMethods.IsWindow(h) Then
                 Dim title As String = NativeMethods.GetWindowTitle(h)
-                If [String].IsNullOrWhiteSpace(title) Then title = "(タイトルなし)"
+                If String.IsNullOrWhiteSpace(title) Then title = "(タイトルなし)"
 
                 Dim text As String = BuildPinnedMenuText(title, h, False)
                 entries.Add(New KeyValuePair(Of String, IntPtr)(text, h))
@@ -428,7 +428,7 @@ Friend NotInheritable Class TrayAppContext
         Next
 
         entries.Sort(
-                Function(a, b) [String].Compare(a.Key, b.Key, StringComparison.OrdinalIgnoreCase)
+                Function(a, b) String.Compare(a.Key, b.Key, StringComparison.OrdinalIgnoreCase)
             )
 
         If entries.Count = 0 Then
@@ -463,7 +463,7 @@ Friend NotInheritable Class TrayAppContext
         Dim ok As Boolean = NativeMethods.ForceForegroundWindow(hWnd)
 
         Dim title As String = NativeMethods.GetWindowTitle(hWnd)
-        If [String].IsNullOrWhiteSpace(title) Then title = "(タイトルなし)"
+        If String.IsNullOrWhiteSpace(title) Then title = "(タイトルなし)"
 
         If ok Then
             NotifyUser(1000, "PauseFocus", "前面化しました: " & title, ToolTipIcon.Info)
@@ -527,7 +527,7 @@ Friend NotInheritable Class TrayAppContext
                 NotifyUser(1200, "PauseFocus", "スタートアップから解除しました。", ToolTipIcon.Info)
             Else
                 Dim msg As String = "スタートアップ解除に失敗しました。"
-                If Not [String].IsNullOrWhiteSpace(startupLastError) Then
+                If Not String.IsNullOrWhiteSpace(startupLastError) Then
                     msg &= " (" & startupLastError & ")"
                 End If
                 NotifyUser(2500, "PauseFocus", msg, ToolTipIcon.Warning)
@@ -537,7 +537,7 @@ Friend NotInheritable Class TrayAppContext
                 NotifyUser(1200, "PauseFocus", "スタートアップに登録しました。", ToolTipIcon.Info)
             Else
                 Dim msg As String = "スタートアップ登録に失敗しました。"
-                If Not [String].IsNullOrWhiteSpace(startupLastError) Then
+                If Not String.IsNullOrWhiteSpace(startupLastError) Then
                     msg &= " (" & startupLastError & ")"
                 End If
                 NotifyUser(2500, "PauseFocus", msg, ToolTipIcon.Warning)
@@ -552,7 +552,7 @@ Friend NotInheritable Class TrayAppContext
         Try
             Dim err As String = ""
             Dim ok As Boolean = StartupRunRegistry.Register(Application.ExecutablePath, "", err)
-            If Not ok AndAlso Not [String].IsNullOrWhiteSpace(err) Then
+            If Not ok AndAlso Not String.IsNullOrWhiteSpace(err) Then
                 startupLastError = err
             End If
             Return ok
@@ -567,7 +567,7 @@ Friend NotInheritable Class TrayAppContext
         Try
             Dim err As String = ""
             Dim ok As Boolean = StartupRunRegistry.Unregister(err)
-            If Not ok AndAlso Not [String].IsNullOrWhiteSpace(err) Then
+            If Not ok AndAlso Not String.IsNullOrWhiteSpace(err) Then
                 startupLastError = err
             End If
             Return ok
@@ -656,7 +656,7 @@ Friend NotInheritable Class TrayAppContext
         CleanupPinnedWindows()
         UpdateTrayText()
 
-        Dim t As String = If([String].IsNullOrWhiteSpace(targetTitle), "(タイトルなし)", targetTitle)
+        Dim t As String = If(String.IsNullOrWhiteSpace(targetTitle), "(タイトルなし)", targetTitle)
         Dim pin As String = If(settings.PinEnabled, "ピンON", "ピンOFF")
         Dim autoUn As String = If(settings.AutoUnpinPreviousOnRetarget, "自動解除ON", "自動解除OFF")
         NotifyUser(1200, "PauseFocus", "登録しました: " & t & "（" & pin & " / " & autoUn & "）", ToolTipIcon.Info)
@@ -676,7 +676,7 @@ Friend NotInheritable Class TrayAppContext
             CleanupPinnedWindows()
             UpdateTrayText()
             Dim t As String = NativeMethods.GetWindowTitle(fg)
-            If [String].IsNullOrWhiteSpace(t) Then t = "(タイトルなし)"
+            If String.IsNullOrWhiteSpace(t) Then t = "(タイトルなし)"
             NotifyUser(1000, "PauseFocus", "最前面を解除しました: " & t, ToolTipIcon.Info)
         End If
     End Sub
@@ -892,10 +892,10 @@ Friend NotInheritable Class TrayAppContext
         End If
 
         Dim t As String = targetTitle
-        If [String].IsNullOrWhiteSpace(t) Then
+        If String.IsNullOrWhiteSpace(t) Then
             t = NativeMethods.GetWindowTitle(targetHwnd)
         End If
-        If [String].IsNullOrWhiteSpace(t) Then
+        If String.IsNullOrWhiteSpace(t) Then
             t = "(タイトルなし)"
         End If
         Return t
