@@ -872,7 +872,7 @@ Friend NotInheritable Class TrayAppContext
         Dim autoUnpinText As String = If(settings.AutoUnpinPreviousOnRetarget, "AUTO:ON", "AUTO:OFF")
         Dim pinnedCount As Integer = pinnedWindows.Count
 
-        notify.Text = TruncateNotifyText("PauseFocus - " & t & " [" & pinEnabledText + "/" + autoUnpinText & "] ピン数:" & pinnedCount)
+        notify.Text = TruncateNotifyText("PauseFocus - " & t & " [" & pinEnabledText & "/" & autoUnpinText & "] ピン数:" & pinnedCount)
 
         miClear.Text = "登録解除（最前面を全解除）" & HotkeySuffix(settings.HotkeyClearAll)
         miClear.Enabled = (pinnedCount > 0) OrElse (targetHwnd <> IntPtr.Zero AndAlso NativeMethods.IsWindow(targetHwnd))
@@ -881,7 +881,7 @@ Friend NotInheritable Class TrayAppContext
 
         Dim canActivate As Boolean = (targetHwnd <> IntPtr.Zero AndAlso NativeMethods.IsWindow(targetHwnd))
         ' Activation is available if anything is pinned or a live target exists.
-        miActivateSelect.Enabled = If(pinnedCount > 0, True, canActivate)
+        miActivateSelect.Enabled = (pinnedCount > 0) OrElse canActivate
 
         UpdateStartupMenuItem()
     End Sub
